@@ -151,7 +151,7 @@ Public Class MifareReader
         m_bAuthenticate = False
         ' m_iSelCardSN is set only on success, and mfAuthenticate uses it to find and re-select
         ' this card. Because it is cleared first, a failed select leaves no card selected.
-        If Query(&H22, SwapValue(iSerialNumber)) Then
+        If Query(CByte(&H22), SwapValue(iSerialNumber)) Then
             m_iSelCardSN = iSerialNumber
             GetReplyValue(mfSelectCard)
         End If

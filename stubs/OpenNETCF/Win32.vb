@@ -1,0 +1,55 @@
+' Stand-in for the OpenNETCF registry and memory helpers of Windows CE, written for this project
+' from its callers (GNetPlus.vb, clsNetworkAdapters.vb). The registry hands on to
+' Microsoft.Win32.Registry, which Mono keeps in files (MONO_REGISTRY_PATH).
+Imports System.Runtime.InteropServices
+
+Namespace OpenNETCF.Win32
+
+    Public NotInheritable Class Registry
+        Public Shared ReadOnly LocalMachine As New RegistryKey(Microsoft.Win32.Registry.LocalMachine)
+    End Class
+
+    Public Class RegistryKey
+        Private ReadOnly m_oKey As Microsoft.Win32.RegistryKey
+
+        Friend Sub New(ByVal oKey As Microsoft.Win32.RegistryKey)
+            m_oKey = oKey
+        End Sub
+
+        Public Function CreateSubKey(ByVal subkey As String) As RegistryKey
+            Return New RegistryKey(m_oKey.CreateSubKey(subkey))
+        End Function
+
+        ''' <summary>
+        ''' Nothing when the key does not exist.
+        ''' </summary>
+        Public Function OpenSubKey(ByVal name As String) As RegistryKey
+            Dim oKey As Microsoft.Win32.RegistryKey = m_oKey.OpenSubKey(name)
+            If oKey Is Nothing Then Return Nothing
+            Return New RegistryKey(oKey)
+        End Function
+
+        Public Function GetSubKeyNames() As String()
+            Return m_oKey.GetSubKeyNames()
+        End Function
+
+        Public Function GetValue(ByVal name As String) As Object
+            Return m_oKey.GetValue(name)
+        End Function
+
+        Public Sub Close()
+            m_oKey.Close()
+        End Sub
+    End Class
+
+End Namespace
+
+Namespace OpenNETCF.Runtime.InteropServices
+
+    Public NotInheritable Class MarshalEx
+        Public Shared Function AllocHGlobal(ByVal cb As Integer) As IntPtr
+            Return Marshal.AllocHGlobal(cb)
+        End Function
+    End Class
+
+End Namespace
