@@ -3,5 +3,4 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 dotnet build CYTERENNCF.sln -nologo -v q
-export MONO_REGISTRY_PATH="$(mktemp -d)"
 mono ~/.nuget/packages/nunit.consolerunner/3.16.3/tools/nunit3-console.exe tests/bin/Debug/net48/Tests.dll --inprocess --noresult

@@ -70,3 +70,22 @@ Public Class Sandbox
         End Try
     End Sub
 End Class
+
+''' <summary>
+''' Mono reads MONO_REGISTRY_PATH once, at the first registry use, so the whole run gets one registry
+''' folder of its own; the stand-ins started by the tests inherit it.
+''' </summary>
+<SetUpFixture>
+Public Class RegistryFolder
+    <OneTimeSetUp>
+    Public Sub SetUp()
+        Dim szFolder As String = Path.Combine(Path.GetTempPath(), "ncf-registry-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(szFolder)
+        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", szFolder)
+    End Sub
+
+    <OneTimeTearDown>
+    Public Sub TearDown()
+        Directory.Delete(Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH"), True)
+    End Sub
+End Class

@@ -266,7 +266,7 @@ Public Class frmMain
         ' Check to see if any communications ports are available.
         If (ReListPorts(m_iLastPort)) Then
             With m_oReader
-                .GNetEvent = CYTEREN.NCF.GNetPlus.GNetEventConstants.ngnMACChecksum Or CYTEREN.NCF.GNetPlus.GNetEventConstants.ngnUserMessageReceived
+                .GNetEvent = CYTEREN.NCF.GNetPlus.GNetEventConstants.GNetEvent_GNetPlus Or CYTEREN.NCF.GNetPlus.GNetEventConstants.GNetEvent_GNet
                 ' A short timeout keeps probing ports that have no reader quick. It is raised once
                 ' the reader has been found.
                 .GNetTimeout = 1000
@@ -967,9 +967,9 @@ Public Class frmMain
         End If
 
         If optKeyTypeA.Checked Then
-            bKeyType = MifareReader.bKeyTypeConstants.bKeyA
+            bKeyType = MifareReader.bKeyTypeConstants.KEY_A
         Else
-            bKeyType = MifareReader.bKeyTypeConstants.bKeyB
+            bKeyType = MifareReader.bKeyTypeConstants.KEY_B
         End If
         With cboSector
             ' The sector index doubles as the key index. The largest index, 39, fits in a Byte.
@@ -1160,9 +1160,9 @@ Public Class frmMain
                 bKeyIndex = cboSaveSector.SelectedIndex
                 '
                 If optSaveKeyTypeA.Checked Then
-                    bKeyType = MifareReader.bKeyTypeConstants.bKeyA
+                    bKeyType = MifareReader.bKeyTypeConstants.KEY_A
                 Else
-                    bKeyType = MifareReader.bKeyTypeConstants.bKeyB
+                    bKeyType = MifareReader.bKeyTypeConstants.KEY_B
                 End If
                 With Label8
                     .ForeColor = Color.Black
@@ -1195,9 +1195,9 @@ Public Class frmMain
             bKeyIndex = cboSaveSector.SelectedIndex
             '
             If optSaveKeyTypeA.Checked Then
-                bKeyType = MifareReader.bKeyTypeConstants.bKeyA
+                bKeyType = MifareReader.bKeyTypeConstants.KEY_A
             Else
-                bKeyType = MifareReader.bKeyTypeConstants.bKeyB
+                bKeyType = MifareReader.bKeyTypeConstants.KEY_B
             End If
 
             ' The same key and key type are saved to sectors 0 to 15 in order, stopping at the
@@ -1344,7 +1344,7 @@ Public Class frmMain
             Try
                 ' CInt throws OverflowException for values such as 9999999999. That error is
                 ' reported without resetting the card sequence, because the card was not touched.
-                bResult = m_oReader.mfValueOpt(bBlockIndex, MifareReader.bMifareOptConstants.bInc, CInt(szValue))
+                bResult = m_oReader.mfValueOpt(bBlockIndex, MifareReader.bMifareOptConstants.MIFARE_OPT_INC, CInt(szValue))
             Catch ex As OverflowException
                 bOverFlow = True
                 bResult = False
@@ -1382,7 +1382,7 @@ Public Class frmMain
             Dim szValue As String = txtValue.Text & ""
             If szValue = "" Then szValue = "0"
             Try
-                bResult = m_oReader.mfValueOpt(bBlockIndex, MifareReader.bMifareOptConstants.bDec, CInt(szValue))
+                bResult = m_oReader.mfValueOpt(bBlockIndex, MifareReader.bMifareOptConstants.MIFARE_OPT_DEC, CInt(szValue))
             Catch ex As OverflowException
                 bOverFlow = True
                 bResult = False
