@@ -1,6 +1,10 @@
 #!/usr/bin/env bash
 # Builds every part and runs the tests (needs a display: run it under xvfb-run -a where there is none).
+# The tests in category Handheld run in a second pass, with the handheld's native stand-ins.
 set -euo pipefail
 cd "$(dirname "$0")"
 dotnet build CYTERENNCF.sln -nologo -v q
-mono ~/.nuget/packages/nunit.consolerunner/3.16.3/tools/nunit3-console.exe tests/bin/Debug/net48/Tests.dll --inprocess --noresult
+bash stubs/native/build.sh
+nunit=~/.nuget/packages/nunit.consolerunner/3.16.3/tools/nunit3-console.exe
+mono $nunit tests/bin/Debug/net48/Tests.dll --inprocess --noresult --where "cat != Handheld"
+LD_LIBRARY_PATH="$PWD/stubs/native/lib" mono $nunit tests/bin/Debug/net48/Tests.dll --inprocess --noresult --where "cat == Handheld"

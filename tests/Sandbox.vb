@@ -60,8 +60,10 @@ Public Class Sandbox
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        ' A stand-in ends at the end of its input, taking its registry entry and port away.
         For Each oProcess As Process In m_oProcesses
-            If Not oProcess.HasExited Then oProcess.Kill()
+            If Not oProcess.HasExited Then oProcess.StandardInput.Close()
+            If Not oProcess.WaitForExit(If(oProcess.StartInfo.FileName = "mono", 5000, 0)) Then oProcess.Kill()
             oProcess.WaitForExit()
         Next
         Try

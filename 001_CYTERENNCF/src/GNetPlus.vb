@@ -2463,7 +2463,7 @@ Public Class GNetPlus
 
             If bRet Then
                 If Not (Value Is Nothing) Then
-                    Temp.GNetCopyTo(Value, iStart, iRegLen)
+                    Temp.CopyTo(Value, iStart, iRegLen)
                 End If
                 ' The assembled bytes replace the reply, so the typed overloads and GetReplyValue
                 ' read the whole register block.
@@ -2477,7 +2477,7 @@ Public Class GNetPlus
     End Function
 
     Public Function SetRegister(ByVal iAddr As Integer, ByVal Value As Byte) As Boolean
-        Return Me.SetRegister(iAddr, BitConverter.GetBytes(CShort(Value)), -1, 0)
+        Return Me.SetRegister(iAddr, New Byte() {Value}, -1, 0)
     End Function
 
     Public Function SetRegister(ByVal iAddr As Integer, ByVal Value As Short) As Boolean

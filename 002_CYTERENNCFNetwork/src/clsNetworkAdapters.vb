@@ -566,13 +566,13 @@ Public Class clsNetworkAdapters
 
         Public ReadOnly Property oPrimaryWinsServer() As IP_ADDR_STRING
             Get
-                Return New IP_ADDR_STRING(New IntPtr(Marshal.ReadInt32(m_pBuffer, 552)))
+                Return PtrToIPString(m_pBuffer, 552)
             End Get
         End Property
 
         Public ReadOnly Property oSecondaryWinsServer() As IP_ADDR_STRING
             Get
-                Return New IP_ADDR_STRING(New IntPtr(Marshal.ReadInt32(m_pBuffer, 592)))
+                Return PtrToIPString(m_pBuffer, 592)
             End Get
         End Property
 

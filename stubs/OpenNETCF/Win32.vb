@@ -47,7 +47,21 @@ End Namespace
 Namespace OpenNETCF.Runtime.InteropServices
 
     Public NotInheritable Class MarshalEx
+        Private Declare Function LocalAlloc Lib "coredll.dll" (ByVal uFlags As Integer, ByVal uBytes As Integer) As IntPtr
+
+        ''' <summary>
+        ''' As on the handheld, from coredll's LocalAlloc (fixed memory; the stand-in's lies below 2
+        ''' GiB, as callers keep its addresses in 32 bits); Marshal.AllocHGlobal where coredll is
+        ''' not found.
+        ''' </summary>
         Public Shared Function AllocHGlobal(ByVal cb As Integer) As IntPtr
+            Try
+                Dim pMem As IntPtr = LocalAlloc(0, cb)
+                If pMem = IntPtr.Zero Then Throw New OutOfMemoryException()
+                Return pMem
+            Catch ex As DllNotFoundException
+            Catch ex As EntryPointNotFoundException
+            End Try
             Return Marshal.AllocHGlobal(cb)
         End Function
     End Class
