@@ -6,5 +6,8 @@ cd "$(dirname "$0")"
 dotnet build CYTERENNCF.sln -nologo -v q
 bash stubs/native/build.sh
 nunit=~/.nuget/packages/nunit.consolerunner/3.16.3/tools/nunit3-console.exe
-mono $nunit tests/bin/Debug/net48/Tests.dll --inprocess --noresult --where "cat != Handheld"
-LD_LIBRARY_PATH="$PWD/stubs/native/lib" mono $nunit tests/bin/Debug/net48/Tests.dll --inprocess --noresult --where "cat == Handheld"
+log=$(mktemp)
+mono $nunit tests/bin/Debug/net48/Tests.dll --inprocess --noresult --where "cat != Handheld" | tee "$log"
+LD_LIBRARY_PATH="$PWD/stubs/native/lib" mono $nunit tests/bin/Debug/net48/Tests.dll --inprocess --noresult --where "cat == Handheld" | tee -a "$log"
+awk -F'[:,] *' '/Test Count:/ { p += $4; f += $6 } END { print p " passed, " f " failed" }' "$log"
+rm -f "$log"
