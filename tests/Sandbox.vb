@@ -2,8 +2,8 @@ Imports System.Diagnostics
 Imports System.IO
 
 ''' <summary>
-''' A folder of the test's own for ports (NCF_PORT_DIR) and the registry (MONO_REGISTRY_PATH); both
-''' settings are read when first used, so each fixture sets them before it touches the library.
+''' A folder of the test's own for ports (NCF_PORT_DIR, read at each port open); the registry
+''' folder is the run's (RegistryFolder below).
 ''' </summary>
 Public Class Sandbox
     Implements IDisposable

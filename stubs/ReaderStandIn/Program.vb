@@ -57,8 +57,7 @@ Module Program
             End Using
         End Using
 
-        Dim szPortDir As String = Environment.GetEnvironmentVariable("NCF_PORT_DIR")
-        If String.IsNullOrEmpty(szPortDir) Then szPortDir = Path.Combine(Path.GetTempPath(), "ncf-ports")
+        Dim szPortDir As String = OpenNETCF.IO.Serial.Port.PortFolder
         Directory.CreateDirectory(szPortDir)
         m_szLink = Path.Combine(szPortDir, szPort)
         m_szPrivate = Path.Combine(Path.GetTempPath(), "ncf-standin-" & Syscall.getpid() & "-" & szPort)

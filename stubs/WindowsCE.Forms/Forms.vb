@@ -1,8 +1,7 @@
 ' Stand-in for the Microsoft.WindowsCE.Forms library of Windows CE, written for this project from its
 ' callers (clsWinMsg.vb, GNetPlus.vb, frmMain.vb). A MessageWindow is a hidden window made on the
 ' thread that creates it; PostMessage delivers on that thread, in order, at its next message pump.
-' It also does the system's part for WM_DEVICECHANGE: it watches the port folder (NCF_PORT_DIR,
-' default the temp folder's "ncf-ports") and posts arrival and removal of each COMn port file.
+' It also does the system's part for WM_DEVICECHANGE: it watches the serial port stand-in's port folder and posts arrival and removal of each COMn port file.
 ' InputPanel is the handheld's on-screen keyboard, a device part: a plain stand-in that keeps the flag.
 Imports System.IO
 Imports System.Runtime.InteropServices
@@ -69,8 +68,7 @@ Namespace Microsoft.WindowsCE.Forms
 
         Private Shared Function ListPorts() As HashSet(Of String)
             Dim oPorts As New HashSet(Of String)
-            Dim szDir As String = Environment.GetEnvironmentVariable("NCF_PORT_DIR")
-            If String.IsNullOrEmpty(szDir) Then szDir = Path.Combine(Path.GetTempPath(), "ncf-ports")
+            Dim szDir As String = OpenNETCF.IO.Serial.Port.PortFolder
             If Directory.Exists(szDir) Then
                 For Each szPath As String In Directory.GetFileSystemEntries(szDir, "COM*")
                     oPorts.Add(Path.GetFileName(szPath))
