@@ -263,7 +263,7 @@ Partial Class frmMain
         'Label4
         '
         Me.Label4.Location = New System.Drawing.Point(3, 182)
-        Me.Label4.Size = New System.Drawing.Size(116, 13)
+        Me.Label4.Size = New System.Drawing.Size(116, 14)
         Me.Label4.Text = "Label4"
         Me.Label4.TextAlign = System.Drawing.ContentAlignment.TopRight
         '
@@ -288,21 +288,21 @@ Partial Class frmMain
         'Label3
         '
         Me.Label3.Location = New System.Drawing.Point(3, 79)
-        Me.Label3.Size = New System.Drawing.Size(116, 13)
+        Me.Label3.Size = New System.Drawing.Size(116, 14)
         Me.Label3.Text = "Label3"
         Me.Label3.TextAlign = System.Drawing.ContentAlignment.TopRight
         '
         'Label2
         '
         Me.Label2.Location = New System.Drawing.Point(3, 44)
-        Me.Label2.Size = New System.Drawing.Size(116, 13)
+        Me.Label2.Size = New System.Drawing.Size(116, 14)
         Me.Label2.Text = "Label2"
         Me.Label2.TextAlign = System.Drawing.ContentAlignment.TopRight
         '
         'Label1
         '
         Me.Label1.Location = New System.Drawing.Point(3, 8)
-        Me.Label1.Size = New System.Drawing.Size(116, 13)
+        Me.Label1.Size = New System.Drawing.Size(116, 14)
         Me.Label1.Text = "Label1"
         Me.Label1.TextAlign = System.Drawing.ContentAlignment.TopRight
         '
@@ -397,7 +397,7 @@ Partial Class frmMain
         'Label7
         '
         Me.Label7.Location = New System.Drawing.Point(16, 186)
-        Me.Label7.Size = New System.Drawing.Size(216, 13)
+        Me.Label7.Size = New System.Drawing.Size(216, 14)
         Me.Label7.Text = "Label7"
         Me.Label7.TextAlign = System.Drawing.ContentAlignment.TopRight
         '
@@ -413,7 +413,7 @@ Partial Class frmMain
         'Label6
         '
         Me.Label6.Location = New System.Drawing.Point(16, 109)
-        Me.Label6.Size = New System.Drawing.Size(216, 13)
+        Me.Label6.Size = New System.Drawing.Size(216, 14)
         Me.Label6.Text = "Label6"
         Me.Label6.TextAlign = System.Drawing.ContentAlignment.TopRight
         '
@@ -510,7 +510,7 @@ Partial Class frmMain
         'Label5
         '
         Me.Label5.Location = New System.Drawing.Point(16, 118)
-        Me.Label5.Size = New System.Drawing.Size(128, 13)
+        Me.Label5.Size = New System.Drawing.Size(128, 14)
         Me.Label5.Text = "Label5"
         Me.Label5.TextAlign = System.Drawing.ContentAlignment.TopRight
         '
