@@ -119,6 +119,9 @@ Namespace OpenNETCF.IO.Serial
         Public Break As Boolean = False
 
         Private m_oStream As FileStream
+        ' Writes go through a stream of their own: one Mono FileStream used from two threads
+        ' can send a write twice, read it back or hang.
+        Private m_oWriter As FileStream
         Private m_oReader As Thread
         Private m_bClosing As Boolean
         Private ReadOnly m_oInput As New Queue(Of Byte)
@@ -151,7 +154,9 @@ Namespace OpenNETCF.IO.Serial
 
         Public Function Open() As Boolean
             If IsOpen Then Return True
-            m_oStream = New FileStream(Path.Combine(PortFolder, PortName.TrimEnd(":"c)), FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite, 1)
+            Dim szPath As String = Path.Combine(PortFolder, PortName.TrimEnd(":"c))
+            m_oStream = New FileStream(szPath, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite, 1)
+            m_oWriter = New FileStream(szPath, FileMode.Open, FileAccess.Write, FileShare.ReadWrite, 1)
             SyncLock m_oInput
                 m_oInput.Clear()
             End SyncLock
@@ -166,6 +171,7 @@ Namespace OpenNETCF.IO.Serial
             If Not IsOpen Then Return False
             m_bClosing = True
             If Thread.CurrentThread IsNot m_oReader Then m_oReader.Join()
+            m_oWriter.Close()
             m_oStream.Close()
             m_oStream = Nothing
             Return True
@@ -238,8 +244,8 @@ Namespace OpenNETCF.IO.Serial
 
         Public WriteOnly Property Output() As Byte()
             Set(ByVal Value As Byte())
-                m_oStream.Write(Value, 0, Value.Length)
-                m_oStream.Flush()
+                m_oWriter.Write(Value, 0, Value.Length)
+                m_oWriter.Flush()
                 RaiseEvent TxDone()
             End Set
         End Property

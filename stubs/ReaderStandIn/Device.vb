@@ -22,7 +22,8 @@ Public Class Device
     ' no request until it is put in the field again.
     Private Const IDLE As Integer = 0, READY As Integer = 1, ACTIVE As Integer = 2, HALT As Integer = 3
 
-    Private ReadOnly m_oPort As Stream
+    ' The port read by Run, and a second stream on it for every write (see Serial.vb's Port).
+    Private ReadOnly m_oPort, m_oOutput As Stream
     Private m_bAddress As Byte
     Private m_tsClock As TimeSpan
     Private ReadOnly m_bRegister(65535) As Byte
@@ -39,8 +40,9 @@ Public Class Device
     Private ReadOnly m_oFrame As New List(Of Byte)
     Private m_iLastByte As Integer
 
-    Public Sub New(ByVal oPort As Stream, ByVal szCard As String, ByVal bAddress As Byte)
+    Public Sub New(ByVal oPort As Stream, ByVal oOutput As Stream, ByVal szCard As String, ByVal bAddress As Byte)
         m_oPort = oPort
+        m_oOutput = oOutput
         m_szCard = szCard
         m_bAddress = bAddress
         m_bInField = szCard <> "none"
@@ -141,9 +143,9 @@ Public Class Device
     End Sub
 
     Private Sub Send(ByVal bBytes() As Byte)
-        SyncLock m_oPort
-            m_oPort.Write(bBytes, 0, bBytes.Length)
-            m_oPort.Flush()
+        SyncLock m_oOutput
+            m_oOutput.Write(bBytes, 0, bBytes.Length)
+            m_oOutput.Flush()
         End SyncLock
     End Sub
 

@@ -87,7 +87,8 @@ Module Program
             Thread.Sleep(10)
         Loop
 
-        Dim oDevice As New Device(New FileStream(m_szPrivate, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite, 1), szCard, bAddr)
+        Dim oDevice As New Device(New FileStream(m_szPrivate, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite, 1),
+                                  New FileStream(m_szPrivate, FileMode.Open, FileAccess.Write, FileShare.ReadWrite, 1), szCard, bAddr)
         Dim oReader As New Thread(AddressOf oDevice.Run)
         oReader.IsBackground = True
         oReader.Start()
