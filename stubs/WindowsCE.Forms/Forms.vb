@@ -1,7 +1,7 @@
 ' Stand-in for the Microsoft.WindowsCE.Forms library of Windows CE, written for this project from its
 ' callers (clsWinMsg.vb, GNetPlus.vb, frmMain.vb). A MessageWindow is a hidden window made on the
 ' thread that creates it; PostMessage delivers on that thread, in order, at its next message pump.
-' It also does the system's part for WM_DEVICECHANGE: it watches the serial port stand-in's port folder and posts arrival and removal of each COMn port file.
+' It also does the system's part for WM_DEVICECHANGE: it watches the serial port stand-in's port folder and posts to each window the arrival and removal of each COMn port file since that window was made.
 ' InputPanel is the handheld's on-screen keyboard, a device part: a plain stand-in that keeps the flag.
 Imports System.IO
 Imports System.Runtime.InteropServices
@@ -24,15 +24,14 @@ Namespace Microsoft.WindowsCE.Forms
 
         Private Shared ReadOnly s_oWindows As New Dictionary(Of IntPtr, MessageWindow)
         Private Shared s_oPortWatch As System.Threading.Timer
-        Private Shared s_oPorts As HashSet(Of String)
 
         Private ReadOnly m_oWindow As New Control
+        Private m_oPorts As HashSet(Of String) = ListPorts()
 
         Public Sub New()
             SyncLock s_oWindows
                 s_oWindows(Hwnd) = Me
                 If s_oPortWatch Is Nothing Then
-                    s_oPorts = ListPorts()
                     s_oPortWatch = New System.Threading.Timer(AddressOf WatchPorts, Nothing, 250, 250)
                 End If
             End SyncLock
@@ -80,13 +79,15 @@ Namespace Microsoft.WindowsCE.Forms
         Private Shared Sub WatchPorts(ByVal state As Object)
             Dim oNow As HashSet(Of String) = ListPorts()
             SyncLock s_oWindows
-                For Each szPort As String In oNow
-                    If Not s_oPorts.Contains(szPort) Then PostDeviceChange(szPort, DBT_DEVICEARRIVAL)
+                For Each oEntry As KeyValuePair(Of IntPtr, MessageWindow) In s_oWindows
+                    For Each szPort As String In oNow
+                        If Not oEntry.Value.m_oPorts.Contains(szPort) Then PostDeviceChange(oEntry.Key, szPort, DBT_DEVICEARRIVAL)
+                    Next
+                    For Each szPort As String In oEntry.Value.m_oPorts
+                        If Not oNow.Contains(szPort) Then PostDeviceChange(oEntry.Key, szPort, DBT_DEVICEREMOVECOMPLETE)
+                    Next
+                    oEntry.Value.m_oPorts = oNow
                 Next
-                For Each szPort As String In s_oPorts
-                    If Not oNow.Contains(szPort) Then PostDeviceChange(szPort, DBT_DEVICEREMOVECOMPLETE)
-                Next
-                s_oPorts = oNow
             End SyncLock
         End Sub
 
@@ -94,21 +95,19 @@ Namespace Microsoft.WindowsCE.Forms
         ''' DEV_BROADCAST_PORT: size, device type and a reserved Integer, then the name ("COM5:") one
         ''' byte a character and NUL-ended; the size counts them all.
         ''' </summary>
-        Private Shared Sub PostDeviceChange(ByVal szPort As String, ByVal iEvent As Integer)
+        Private Shared Sub PostDeviceChange(ByVal hWnd As IntPtr, ByVal szPort As String, ByVal iEvent As Integer)
             Dim bName() As Byte = System.Text.Encoding.ASCII.GetBytes(szPort & ":" & Chr(0))
             Dim m As Message
             m.Msg = WM_DEVICECHANGE
             m.WParam = New IntPtr(iEvent)
-            For Each hWnd As IntPtr In s_oWindows.Keys
-                Dim pBroadcast As IntPtr = Marshal.AllocHGlobal(32)
-                Marshal.Copy(New Byte(31) {}, 0, pBroadcast, 32)
-                Marshal.WriteInt32(pBroadcast, 0, 12 + bName.Length)
-                Marshal.WriteInt32(pBroadcast, 4, DBT_DEVTYP_PORT)
-                Marshal.Copy(bName, 0, pBroadcast + 12, Math.Min(bName.Length, 20))
-                m.HWnd = hWnd
-                m.LParam = pBroadcast
-                Post(m, pBroadcast)
-            Next
+            Dim pBroadcast As IntPtr = Marshal.AllocHGlobal(32)
+            Marshal.Copy(New Byte(31) {}, 0, pBroadcast, 32)
+            Marshal.WriteInt32(pBroadcast, 0, 12 + bName.Length)
+            Marshal.WriteInt32(pBroadcast, 4, DBT_DEVTYP_PORT)
+            Marshal.Copy(bName, 0, pBroadcast + 12, Math.Min(bName.Length, 20))
+            m.HWnd = hWnd
+            m.LParam = pBroadcast
+            Post(m, pBroadcast)
         End Sub
     End Class
 
