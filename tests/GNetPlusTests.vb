@@ -42,7 +42,7 @@ Public Class GNetPlusTests
         For Each szKey As String In oActive.GetSubKeyNames()
             oActive.DeleteSubKeyTree(szKey)
         Next
-        Dim szPorts(,) As String = {{"COM3:", "Drivers\BuiltIn\Serial"}, {"COM9:", "Drivers\PCMCIA\Serial"}, {"COM5:", "Drivers\USB\Serial"}, {"DSK1:", "Drivers\PCMCIA\ATADisk"}}
+        Dim szPorts(,) As String = {{"COM3:", "Drivers\BuiltIn\Serial"}, {"COM9:", "Drivers\PCMCIA\Serial"}, {"DSK3:", "Drivers\PCMCIA\ATADisk"}, {"COM5:", "Drivers\USB\Serial"}, {"DSK1:", "Drivers\PCMCIA\ATADisk"}}
         For i As Integer = 0 To szPorts.GetUpperBound(0)
             Dim oKey As RegistryKey = oActive.CreateSubKey(CStr(i + 10))
             oKey.SetValue("Name", szPorts(i, 0))
@@ -61,7 +61,10 @@ Public Class GNetPlusTests
         Assert.AreEqual(5, oReader.EnumCommPortNum(0))
         Assert.AreEqual(1, oReader.NumOfPorts("PCMCIA;!BuiltIn"))
         Assert.AreEqual("COM9", oReader.EnumCommPort(0, "PCMCIA;!BuiltIn"))
+        Assert.AreEqual("BuiltIn", oReader.CommPortClass(3), "a disk numbered 3 is no COM3")
         Assert.AreEqual(2, oReader.NumOfPorts(""), "empty filter leaves BuiltIn out")
+        oReader.EnumCommPortNum(0, "PCMCIA")
+        Assert.AreEqual(9, oReader.EnumCommPortNum(0, "PCMCIA"), "a new pass rescans")
         Registry.LocalMachine.DeleteSubKeyTree("Drivers\Active")
     End Sub
 

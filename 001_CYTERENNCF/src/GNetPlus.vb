@@ -984,16 +984,18 @@ Public Class GNetPlus
                     End If
                 End If
 
-                szPortName = szPortName.Replace(":", "")
-                iVal = Convert.ToInt16(szPortName.Substring(3))
-                If bIsAllow Then
-                    m_nPorts(m_iPortsCount) = iVal
-                    m_iPortsCount += 1
-                End If
-                ' Classes are recorded for filtered-out ports too, so CommPortClass still answers
-                ' for them.
-                If iVal > 0 And iVal <= Byte.MaxValue + 1 Then
-                    m_szPortClass(iVal) = szPortClass
+                If szPortName.Substring(0, 3) = "COM" Then
+                    szPortName = szPortName.Replace(":", "")
+                    iVal = Convert.ToInt16(szPortName.Substring(3))
+                    If bIsAllow Then
+                        m_nPorts(m_iPortsCount) = iVal
+                        m_iPortsCount += 1
+                    End If
+                    ' Classes are recorded for filtered-out COM ports too, so CommPortClass still
+                    ' answers for them.
+                    If iVal > 0 And iVal <= Byte.MaxValue + 1 Then
+                        m_szPortClass(iVal) = szPortClass
+                    End If
                 End If
             End If
             SubKey.Close()
@@ -1025,6 +1027,8 @@ Public Class GNetPlus
         If (Index = 0) AndAlso (m_bSkipListPorts = False) Then
             NumOfPorts(PortFilter)
         End If
+        ' Index 0 clears the skip flag, so the next pass starting at 0 rescans.
+        If (Index = 0) Then m_bSkipListPorts = False
 
         If Index < m_iPortsCount Then
             EnumCommPortNum = m_nPorts(Index)
@@ -1520,7 +1524,7 @@ Public Class GNetPlus
                             .DTRControl = OpenNETCF.IO.Serial.DTRControlFlows.handshake
                             .OutCTS = True
                             .OutDSR = True
-                            .RTSControl = OpenNETCF.IO.Serial.RTSControlFlows.toggle
+                            .RTSControl = OpenNETCF.IO.Serial.RTSControlFlows.handshake
                         End With
                     Case HandshakeConstants.comDtrDsr
                         tmpHandshake = New OpenNETCF.IO.Serial.HandshakeDsrDtr
@@ -1529,7 +1533,7 @@ Public Class GNetPlus
                     Case HandshakeConstants.comRS485
                         tmpHandshake = New OpenNETCF.IO.Serial.HandshakeNone
                         With tmpHandshake
-                            .RTSControl = OpenNETCF.IO.Serial.RTSControlFlows.handshake
+                            .RTSControl = OpenNETCF.IO.Serial.RTSControlFlows.toggle
                         End With
                     Case HandshakeConstants.comRtsCts
                         tmpHandshake = New OpenNETCF.IO.Serial.HandshakeCtsRts
@@ -2749,6 +2753,8 @@ Public Class GNetPlus
                     If bRxChkSum = False Or m_tGNet.bCheckSum Then
                         m_tGNet.oPackage.CopyTo(SendGNetCMD)
                     End If
+                ElseIf m_iGNetErrorCode = GNetErrorConstants.IDS_MF_ERR_OK Then
+                    m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_TIMEOUT
                 End If
                 m_iGNetCMDMode = m_iGNetCMDMode And GNetCMDModeConstants.GNetCMD_GNet_Mask
             Else
