@@ -1009,7 +1009,7 @@ Public Class frmMain
                 txtHex.MaxLength = 32           ' BinHex
             End If
         Else
-            If m_iBlockCount > 0 Then szBlock = m_oEncode.GetString(m_bBlock, 0, 16)
+            If m_iBlockCount > 0 Then szBlock = m_oEncode.GetString(m_bBlock, 0, m_iBlockCount)
             If m_bUltraLight Then
                 txtHex.MaxLength = 4            ' Ultra Light
             Else
