@@ -115,6 +115,7 @@ Public Class clsNetworkAdapters
             End With
             oNextAdapter = oNextAdapter.oNext
         Loop
+        If Not colAdapters Is Nothing Then colAdapters.FreeBuffer()
 
         If Pnames.Count > 0 Then
             ReDim pState(Pnames.Count - 1)
@@ -155,6 +156,7 @@ Public Class clsNetworkAdapters
                         If oAdapterState(i).szAdapterName = .szAdapterName AndAlso _
                         Not (oState = oAdapterState(i).iState) Then
                             bRet = .SetPowerState(oAdapterState(i).iState)
+                            If Not bRet Then Exit Do
                             Exit For
                         End If
                     Next
@@ -163,6 +165,7 @@ Public Class clsNetworkAdapters
             End With
             oNextAdapter = oNextAdapter.oNext
         Loop
+        If Not colAdapters Is Nothing Then colAdapters.FreeBuffer()
 
         Return bRet
 
@@ -201,6 +204,7 @@ Public Class clsNetworkAdapters
 
             oNextAdapter = oNextAdapter.oNext
         Loop
+        If Not colAdapters Is Nothing Then colAdapters.FreeBuffer()
 
         Return bRet
 
@@ -233,6 +237,7 @@ Public Class clsNetworkAdapters
             End With
             oNextAdapter = oNextAdapter.oNext
         Loop
+        If Not colAdapters Is Nothing Then colAdapters.FreeBuffer()
 
         Return bRet
 
@@ -437,13 +442,16 @@ Public Class clsNetworkAdapters
         ''' </summary>
         Private Function GetWiFiKeyName() As String
             Dim oKeys() As String
+            Dim oKey As RegistryKey
             Dim strKeyName As String
             Dim iKeyName As Integer
             Const WIFriendlyName As String = "{98C5250D-C29A-4985-AE5F-AFE5367E5006}"
             Dim bFind As Boolean
 
             strKeyName = WIFriendlyName
-            oKeys = Registry.LocalMachine.OpenSubKey("System\CurrentControlSet\Control\Power\State\Suspend").GetSubKeyNames
+            oKey = Registry.LocalMachine.OpenSubKey("System\CurrentControlSet\Control\Power\State\Suspend")
+            oKeys = oKey.GetSubKeyNames
+            oKey.Close()
             If Not (oKeys Is Nothing) AndAlso oKeys.Length > 0 Then
                 bFind = False
                 For iKeyName = 0 To UBound(oKeys)
@@ -603,6 +611,14 @@ Public Class clsNetworkAdapters
         End Sub
 
 #End Region
+
+        ''' <summary>
+        ''' Frees the buffer that GetAdaptersInfo filled. Only the first adapter, which holds the
+        ''' buffer's start, frees it; no adapter of the list may be read afterwards.
+        ''' </summary>
+        Friend Sub FreeBuffer()
+            If Not m_bIsNext Then MarshalEx.FreeHGlobal(m_pBuffer)
+        End Sub
 
         ''' <summary>
         ''' iState is meaningful only when this returns True (GetDevicePower returned

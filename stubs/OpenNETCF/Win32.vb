@@ -48,6 +48,7 @@ Namespace OpenNETCF.Runtime.InteropServices
 
     Public NotInheritable Class MarshalEx
         Private Declare Function LocalAlloc Lib "coredll.dll" (ByVal uFlags As Integer, ByVal uBytes As Integer) As IntPtr
+        Private Declare Function LocalFree Lib "coredll.dll" (ByVal hMem As IntPtr) As IntPtr
 
         ''' <summary>
         ''' As on the handheld, from coredll's LocalAlloc (fixed memory; the stand-in's lies below 2
@@ -64,6 +65,20 @@ Namespace OpenNETCF.Runtime.InteropServices
             End Try
             Return Marshal.AllocHGlobal(cb)
         End Function
+
+        ''' <summary>
+        ''' Frees what AllocHGlobal gave: with coredll's LocalFree, or Marshal.FreeHGlobal where
+        ''' coredll is not found.
+        ''' </summary>
+        Public Shared Sub FreeHGlobal(ByVal hglobal As IntPtr)
+            Try
+                LocalFree(hglobal)
+                Return
+            Catch ex As DllNotFoundException
+            Catch ex As EntryPointNotFoundException
+            End Try
+            Marshal.FreeHGlobal(hglobal)
+        End Sub
     End Class
 
 End Namespace

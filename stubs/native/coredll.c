@@ -69,9 +69,22 @@ int SetDevicePower(const char *name, int flags, int state)
 int DevicePowerNotify(const char *name, int state, int flags) { return 0; }
 
 /* Fixed, zeroed memory below 2 GiB: the callers keep its addresses in 32 bits, as the handheld
-   did. */
+   did. The 16 bytes before the block keep the mapping's size for LocalFree. */
 void *LocalAlloc(unsigned flags, unsigned bytes)
 {
-    void *p = mmap(0, bytes ? bytes : 1, PROT_READ | PROT_WRITE, MAP_PRIVATE | MAP_ANONYMOUS | MAP_32BIT, -1, 0);
-    return p == MAP_FAILED ? 0 : p;
+    size_t len = (size_t)bytes + 16;
+    unsigned char *p = mmap(0, len, PROT_READ | PROT_WRITE, MAP_PRIVATE | MAP_ANONYMOUS | MAP_32BIT, -1, 0);
+    if (p == MAP_FAILED) return 0;
+    *(size_t *)p = len;
+    return p + 16;
+}
+
+/* Returns 0 on success, as the handheld's does. */
+void *LocalFree(void *mem)
+{
+    if (mem) {
+        unsigned char *p = (unsigned char *)mem - 16;
+        munmap(p, *(size_t *)p);
+    }
+    return 0;
 }
