@@ -269,6 +269,10 @@ Public Class ReaderTests
         Assert.IsTrue(oReader.mfWrite(0, bData))
         Assert.IsTrue(oReader.mfRead(0, bBack))
         CollectionAssert.AreEqual(bData, bBack)
+        ' From iStart 4 the 14 bytes left are written; the block's last two are zero.
+        Assert.IsTrue(oReader.mfWrite(0, Encoding.ASCII.GetBytes("skipfourteen bytes"), , 4))
+        Assert.IsTrue(oReader.mfRead(0, bBack))
+        Assert.AreEqual("fourteen bytes" & New String(Chr(0), 2), Encoding.ASCII.GetString(bBack))
 
         Assert.IsTrue(oReader.mfSetValue(1, 1000))
         bBack = Nothing
@@ -298,6 +302,9 @@ Public Class ReaderTests
         Assert.IsTrue(oReader.mfAccessCondition("A0A1A2A3A4A5", "B0B1B2B3B4B5", 0, 0, 0, 1))
         Assert.IsTrue(oReader.mfGetAccessCondition(bCB0, bCB1, bCB2, bCB3, bGPB))
         CollectionAssert.AreEqual(New Byte() {0, 0, 0, 1, &H69}, New Byte() {bCB0, bCB1, bCB2, bCB3, bGPB})
+        ' A key pair that is not hex sends nothing.
+        Assert.IsFalse(oReader.mfAccessCondition("A0A1A2A3A4A5", "B0B1B2B3B4XX", 4, 0, 6, 3))
+        Assert.IsFalse(oReader.mfAccessCondition("A0A1A2A3A4A5", "B0B1B2B3B4XX", 4, 0, 6, 3, &H42))
         Assert.IsTrue(oReader.mfAccessCondition("A0A1A2A3A4A5", "B0B1B2B3B4B5", 4, 0, 6, 3, &H42))
         Assert.IsTrue(oReader.mfGetAccessCondition(bCB0, bCB1, bCB2, bCB3, bGPB))
         CollectionAssert.AreEqual(New Byte() {4, 0, 6, 3, &H42}, New Byte() {bCB0, bCB1, bCB2, bCB3, bGPB})

@@ -285,9 +285,9 @@ Public Class MifareReader
                                 Optional ByVal iStart As Integer = 0) As Boolean
         Dim bret As Boolean
         bret = True
-        ' Only the last successful sector, key type and key are compared; m_bAuthenticate is not
-        ' checked here.
-        If m_bSelSector <> bSector OrElse m_bSelKeyType <> bKeyType OrElse m_szSelKey <> szKey Then
+        ' The last successful sector, key type and key are compared, and a failed command or a
+        ' halt since (m_bAuthenticate cleared) authenticates again.
+        If Not m_bAuthenticate OrElse m_bSelSector <> bSector OrElse m_bSelKeyType <> bKeyType OrElse m_szSelKey <> szKey Then
             bret = mfAuthenticate(bSector, bKeyType, szKey)
         End If
         If bret Then
@@ -313,10 +313,10 @@ Public Class MifareReader
         If bBuffer Is Nothing Then  'Reset block to 0x00
             i = 16
         Else
-            i = bBuffer.Length
-            ' The copy count is the smallest of the buffer length, iSize (unless -1) and 16. iSize
-            ' 0, or any negative other than -1, copies nothing, so the block is written as zeros.
-            ' Array.Copy throws if iStart plus that count runs past bBuffer.
+            i = bBuffer.Length - iStart
+            ' The copy count is the smallest of the buffer length past iStart, iSize (unless -1)
+            ' and 16. iSize 0, or any negative other than -1, copies nothing, so the block is
+            ' written as zeros. Array.Copy throws if iStart plus an iSize runs past bBuffer.
             If i > iSize And iSize <> -1 Then i = iSize
             If i > 0 Then
                 If i > 16 Then i = 16
@@ -340,7 +340,7 @@ Public Class MifareReader
                                 Optional ByVal iStart As Integer = 0) As Boolean
         Dim bret As Boolean
         bret = True
-        If m_bSelSector <> bSector OrElse m_bSelKeyType <> bKeyType OrElse m_szSelKey <> szKey Then
+        If Not m_bAuthenticate OrElse m_bSelSector <> bSector OrElse m_bSelKeyType <> bKeyType OrElse m_szSelKey <> szKey Then
             bret = mfAuthenticate(bSector, bKeyType, szKey)
         End If
         If bret Then
@@ -448,12 +448,12 @@ Public Class MifareReader
                 Try
                     bValue(i) = CByte("&H" & szKeyA.Substring(icount, 2))
                 Catch ex As Exception
-                    bValue(i) = &H0
+                    Return False
                 End Try
                 Try
                     bValue(i + 10) = CByte("&H" & szKeyB.Substring(icount, 2))
                 Catch ex As Exception
-                    bValue(i + 10) = &H0
+                    Return False
                 End Try
                 i = i + 1
             Next
@@ -498,12 +498,12 @@ Public Class MifareReader
                 Try
                     bValue(i) = CByte("&H" & szKeyA.Substring(icount, 2))
                 Catch ex As Exception
-                    bValue(i) = &H0
+                    Return False
                 End Try
                 Try
                     bValue(i + 11) = CByte("&H" & szKeyB.Substring(icount, 2))
                 Catch ex As Exception
-                    bValue(i + 11) = &H0
+                    Return False
                 End Try
                 i = i + 1
             Next
@@ -561,7 +561,7 @@ Public Class MifareReader
         End If
         If len_key = 12 Then 'Key length = 6 => 12 characters == &H112233445566
             ' Same layout as mfAuthenticate: key type, sector, then 6 key bytes. Without a
-            ' 12-character key nothing is sent.
+            ' 12-character hex key nothing is sent.
             ReDim bValue(7)
             bValue(0) = bKeyType
             bValue(1) = bSector
@@ -570,7 +570,7 @@ Public Class MifareReader
                 Try
                     bValue(index) = CByte("&H" & szKey.Substring(icount, 2))
                 Catch ex As Exception
-                    bValue(index) = &H0
+                    Return False
                 End Try
                 index += 1
             Next
