@@ -982,9 +982,6 @@ Public Class GNetPlus
                     Else
                         bIsAllow = True
                     End If
-                End If
-
-                If szPortName.Substring(0, 3) = "COM" Then
                     szPortName = szPortName.Replace(":", "")
                     iVal = Convert.ToInt16(szPortName.Substring(3))
                     If bIsAllow Then
