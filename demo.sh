@@ -12,5 +12,5 @@ if [ -n "${NCF_HANDHELD:-}" ]; then
   mkdir -p "$MONO_REGISTRY_PATH/LocalMachine/system/currentcontrolset/control/power/state/suspend/{98C5250D-C29A-4985-AE5F-AFE5367E5006}"
 fi
 exec 3> >(exec mono stubs/ReaderStandIn/bin/Debug/net48/ReaderStandIn.exe "${1:-COM5}")
-demo=003_MifareDemo/src/bin/Debug/net48/MifareDemo.exe
+demo=MifareDemo/bin/Debug/net48/MifareDemo.exe
 if [ -n "${DISPLAY:-}" ]; then mono "$demo"; else xvfb-run -a mono "$demo"; fi
