@@ -393,8 +393,8 @@ Public Class GNetPlus
             iSize = MyBase.GetSize()
             ' A frame of five bytes or fewer keeps its full size here; the copy then finds no data
             ' and the string stays "".
-            If iSize > 5 Then
-                iSize -= 5
+            If iSize > GNETPACKAGE_NODATASIZE Then
+                iSize -= GNETPACKAGE_NODATASIZE
             End If
             Value = ""
             If iSize > 0 Then
@@ -466,8 +466,8 @@ Public Class GNetPlus
 
             If Value Is Nothing Then
                 iDestLen = MyBase.GetSize()
-                If iDestLen > 5 Then
-                    iDestLen -= 5
+                If iDestLen > GNETPACKAGE_NODATASIZE Then
+                    iDestLen -= GNETPACKAGE_NODATASIZE
                 End If
                 If iDestLen > 0 Then
                     ReDim Value(iDestLen - 1)
@@ -488,14 +488,14 @@ Public Class GNetPlus
                 ' Clear. With 2 data bytes UBound is 6: a 2-byte read passes, while a 4-byte read
                 ' copies the 2 bytes present and sets m_bLostByte.
                 iCodeEnd = Me.UBound
-                If 3 + iLength < iCodeEnd Then
-                    Array.Copy(Buffer, 3, Value, iStart, iLength)
+                If GNETPACKAGE_DATA + iLength < iCodeEnd Then
+                    Array.Copy(Buffer, GNETPACKAGE_DATA, Value, iStart, iLength)
                     Me.m_bLostByte = False
                     Return True
                 Else
                     ' Below UBound 5 the frame has no data to copy.
                     If iCodeEnd >= 5 Then
-                        Array.Copy(Buffer, 3, Value, iStart, iCodeEnd - 3 - 1)
+                        Array.Copy(Buffer, GNETPACKAGE_DATA, Value, iStart, iCodeEnd - GNETPACKAGE_DATA - 1)
                     End If
                 End If
             ElseIf iLength = 0 Then
@@ -512,9 +512,8 @@ Public Class GNetPlus
         Public Function GNetRevCopyTo(ByRef Value() As Byte, ByVal iStart As Integer, ByVal iLength As Integer) As Boolean
             Dim iDestLen As Integer
 
-            GNetRevCopyTo = False
             GNetRevCopyTo = GNetCopyTo(Value, iStart, iLength)
-            iDestLen = Buffer(2) - iStart
+            iDestLen = Buffer(GNETPACKAGE_LENGTH) - iStart
             If iDestLen > 1 Then
                 Array.Reverse(Value, iStart, iDestLen)
             End If
@@ -525,8 +524,8 @@ Public Class GNetPlus
             Dim iSize As Integer
 
             iSize = MyBase.GetSize()
-            If iSize > 5 Then
-                iSize -= 5
+            If iSize > GNETPACKAGE_NODATASIZE Then
+                iSize -= GNETPACKAGE_NODATASIZE
             End If
             Value = ""
             If iSize > 0 Then
@@ -802,12 +801,11 @@ Public Class GNetPlus
 	''' </summary>
 	Public Function NumOfPorts() As Integer
 
-        Dim iPort, i, x, y As Integer
+        Dim iPort, i, x As Integer
         Dim iVal As Short
         Dim SubKey As RegistryKey
         Dim Registry As RegistryKey
         Dim SubKeyNames() As String
-        Dim SubKeyName As RegistryKey
         Dim szPortName As String, szKeyName As String
         Dim szPortClass As String
         Dim nBegin, nEnd As Integer
@@ -895,19 +893,17 @@ Public Class GNetPlus
 
         Dim nPort, x, y As Integer
         Dim bIsAllow As Boolean
-        Dim bHashFilter As Boolean = False
+        Dim bHasFilter As Boolean = False
         Dim iVal As Short
         Dim SubKey As RegistryKey
         Dim Registry As RegistryKey
         Dim SubKeyNames() As String
-        Dim SubKeyName As RegistryKey
         Dim szPortName As String, szKeyName As String
         Dim szAllowList As String = ""
         Dim szDenyList As String = ""
         Dim szPortList As String = ""
         Dim szRList() As String
         Dim szPortClass As String
-        Dim nBegin, nEnd As Integer
 
         ReDim m_szPortClass(256)
         PortFilter = (PortFilter & "")
@@ -935,11 +931,11 @@ Public Class GNetPlus
         ' Both lists are wrapped in ";" on each side.
         If szAllowList.Length > 0 Then
             szAllowList &= ";"
-            bHashFilter = True
+            bHasFilter = True
         End If
         If szDenyList.Length > 0 Then
             szDenyList &= ";"
-            bHashFilter = True
+            bHasFilter = True
         End If
 
         m_iPortsCount = 0
@@ -969,7 +965,7 @@ Public Class GNetPlus
 
                 bIsAllow = False
                 If szPortName.Substring(0, 3) = "COM" Then
-                    If bHashFilter Then
+                    If bHasFilter Then
                         ' Matching is a case-insensitive substring search in the joined list, not
                         ' an exact comparison of entries.
                         If szDenyList.Length = 0 OrElse InStr(szDenyList, "!" & szPortClass, CompareMethod.Text) <= 0 Then
@@ -1438,7 +1434,7 @@ Public Class GNetPlus
     Public Property CommPort() As Short
         Get
             ' Returns -1 when the name doesn't start with COM.
-            Dim bRet As Boolean, iTemp As Short = -1
+            Dim iTemp As Short = -1
             Dim szPort As String = m_oSerialPort.PortName
             If szPort.Substring(0, 3) = "COM" Then
                 szPort = szPort.Replace(":", "")
@@ -1490,9 +1486,7 @@ Public Class GNetPlus
 
     Public Property DTREnable() As Boolean
         Get
-            Dim bRet As Boolean = False
-            bRet = m_oSerialPort.DTREnable
-            Return bRet
+            Return m_oSerialPort.DTREnable
         End Get
         Set(ByVal value As Boolean)
             m_oLastError = Nothing
@@ -1617,8 +1611,7 @@ Public Class GNetPlus
 
     Public ReadOnly Property OutBufferCount() As Integer
         Get
-            Dim iSize As Integer = m_oSerialPort.OutBufferCount
-            Return iSize
+            Return m_oSerialPort.OutBufferCount
         End Get
     End Property
 
@@ -1640,7 +1633,7 @@ Public Class GNetPlus
     Public WriteOnly Property Output() As Object
         Set(ByVal value As Object)
             Dim Temp() As Byte
-            Dim bIsVail As Boolean = True
+            Dim bIsValid As Boolean = True
 
             m_oLastError = Nothing
             ' Values of other types are ignored without an error code. A closed port sets
@@ -1653,12 +1646,12 @@ Public Class GNetPlus
                 ReDim Temp(0)
                 Temp(0) = CByte(value)
             Else
-                bIsVail = False
+                bIsValid = False
             End If
 
             If m_oSerialPort.IsOpen Then
                 Try
-                    If bIsVail = True Then
+                    If bIsValid = True Then
                         m_oSerialPort.Output = Temp
                     End If
                 Catch ex As Exception
@@ -1706,9 +1699,6 @@ Public Class GNetPlus
                     ' never continued.
                     m_oRxBuffer.Clear()
                     m_oGNetBuffer.Clear()
-
-                    m_oRxBuffer.Clear()
-                    m_oGNetBuffer.Clear()
                     m_tGNetPlus.bCheckSum = False
                     m_tGNetPlus.bReceived = False
                     m_tGNetPlus.oPackage.Clear()
@@ -1740,9 +1730,7 @@ Public Class GNetPlus
 
     Public Property RTSEnable() As Boolean
         Get
-            Dim bRet As Boolean = False
-            bRet = m_oSerialPort.RTSEnable
-            Return bRet
+            Return m_oSerialPort.RTSEnable
         End Get
         Set(ByVal value As Boolean)
             m_oLastError = Nothing
@@ -1768,11 +1756,11 @@ Public Class GNetPlus
                 Case Parity.Mark
                     szTemp.Append(",M,")
                 Case Parity.None
-                    szTemp = szTemp.Append(",N,")
+                    szTemp.Append(",N,")
                 Case Parity.Odd
-                    szTemp = szTemp.Append(",O,")
+                    szTemp.Append(",O,")
                 Case Parity.Space
-                    szTemp = szTemp.Append(",S,")
+                    szTemp.Append(",S,")
                 Case Else
                     bIsErr = True
             End Select
@@ -1987,13 +1975,10 @@ Public Class GNetPlus
             Return m_iGNetPlusBufferSize
         End Get
         Set(ByVal Value As Integer)
-            Dim temp As Integer
-
-            temp = Value
             ' Limited to 1 to 255 because a frame's length byte is one byte; anything else falls
             ' back to 128. GetRegister reads chunks of this size and SetRegister sends data chunks
             ' two bytes smaller.
-            Select Case temp
+            Select Case Value
                 Case 1 To 255
                     m_iGNetPlusBufferSize = Value
                 Case Else
@@ -2007,8 +1992,6 @@ Public Class GNetPlus
             Return m_iGNetRetry
         End Get
         Set(ByVal Value As Integer)
-            Dim temp As Integer
-
             ' Clamped to 1 to 10 attempts.
             If Value < 1 Then
                 m_iGNetRetry = 1
@@ -2064,7 +2047,6 @@ Public Class GNetPlus
     ''' otherwise GNetErrorCode gives the reason.
     ''' </summary>
     Public Function Query(ByVal bFunction As Byte, ByRef Params() As Byte, Optional ByVal iLength As Integer = -1, Optional ByVal iStart As Integer = 0) As Boolean
-        Dim iPackageSize As Integer
         Dim iBufferTotalSize As Integer
         Dim iCRC16 As Integer
         Dim iRetryCount As Integer
@@ -2183,11 +2165,11 @@ Public Class GNetPlus
                         ' The address comes from index 0 of m_oGNetBuffer, which Clear leaves in
                         ' place, and becomes the address of later commands. SetSlaveAddr relies on
                         ' this.
-                        m_bCurAddr = m_oGNetBuffer.Buffer(0)
+                        m_bCurAddr = m_oGNetBuffer.Buffer(GNETPACKAGE_ADDR)
                         m_oGNetPlusReply.Clear()
                         ' Data length is the package size minus the five non-data bytes. The copy
                         ' into m_oGNetPlusReply is what GetReplyValue reads.
-                        iBufferTotalSize = m_tGNetPlus.oPackage.GetSize - 5
+                        iBufferTotalSize = m_tGNetPlus.oPackage.GetSize - GNETPACKAGE_NODATASIZE
                         If (iBufferTotalSize > 0) Then
                             m_oGNetPlusReply.AllocMem(iBufferTotalSize)
                             m_tGNetPlus.oPackage.GNetCopyTo(m_oGNetPlusReply.Buffer, m_oGNetPlusReply.LBound, iBufferTotalSize)
@@ -2239,7 +2221,7 @@ Public Class GNetPlus
     ''' Turns a failed read into IDS_GNET_ERR_LOSTBYTE only when no earlier error is set and
     ''' m_tGNetPlus.oPackage reports a short copy. The result passes through unchanged.
     ''' </summary>
-    Private Function m_bCheckLostByte(ByVal bResult As Boolean) As Boolean
+    Private Function CheckLostByte(ByVal bResult As Boolean) As Boolean
         If bResult = False And m_iGNetErrorCode = GNetErrorConstants.IDS_MF_ERR_OK And m_tGNetPlus.oPackage.LostByte Then
             m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_LOSTBYTE
         End If
@@ -2250,23 +2232,23 @@ Public Class GNetPlus
     ''' Reads the last ACK reply without consuming it, so repeated reads return the same value.
     ''' </summary>
     Public Function GetReplyValue(ByRef Value As Byte) As Boolean
-        Return m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+        Return CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
     End Function
 
     Public Function GetReplyValue(ByRef Value() As Byte, Optional ByVal iLength As Integer = -1, Optional ByVal iStart As Integer = 0) As Boolean
-        Return m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value, iStart, iLength))
+        Return CheckLostByte(m_oGNetPlusReply.CopyTo(Value, iStart, iLength))
     End Function
 
     Public Function GetReplyValue(ByRef Value As Short) As Boolean
-        Return m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+        Return CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
     End Function
 
     Public Function GetReplyValue(ByRef Value As Integer) As Boolean
-        Return m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+        Return CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
     End Function
 
     Public Function GetReplyValue(ByRef Value As String) As Boolean
-        Return m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+        Return CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
     End Function
 
     '*****************************************************
@@ -2276,7 +2258,7 @@ Public Class GNetPlus
         Polling = -1
         If Me.Query(0, Addr) Then
             Polling = 0
-            m_bCheckLostByte(m_tGNetPlus.oPackage.GNetCopyTo(Polling))
+            CheckLostByte(m_tGNetPlus.oPackage.GNetCopyTo(Polling))
         End If
     End Function
 
@@ -2327,8 +2309,8 @@ Public Class GNetPlus
 
         GetDateTime = False
         If Me.Query(8) Then
-            If m_bCheckLostByte(m_tGNetPlus.oPackage.GNetCopyTo(bTemp)) Then
-                szTemp = CStr(Hex(&H2000 + bTemp(GNETTIME_YEAR))) & "/" & CStr(Hex(bTemp(GNETTIME_MONTH))) & "/" & CStr(Hex(bTemp(GNETTIME_DAY))) & " " & CStr(Hex(bTemp(GNETTIME_HOUR))) & ":" & CStr(Hex(bTemp(GNETTIME_MINUTE))) & ":" & CStr(Hex(bTemp(GNETTIME_SECOND)))
+            If CheckLostByte(m_tGNetPlus.oPackage.GNetCopyTo(bTemp)) Then
+                szTemp = Hex(&H2000 + bTemp(GNETTIME_YEAR)) & "/" & Hex(bTemp(GNETTIME_MONTH)) & "/" & Hex(bTemp(GNETTIME_DAY)) & " " & Hex(bTemp(GNETTIME_HOUR)) & ":" & Hex(bTemp(GNETTIME_MINUTE)) & ":" & Hex(bTemp(GNETTIME_SECOND))
                 dtValue = System.Convert.ToDateTime(szTemp)
                 GetDateTime = True
             End If
@@ -2344,7 +2326,7 @@ Public Class GNetPlus
         Dim bTemp(6) As Byte, iTemp As Integer
 
         SetDateTime = False
-        iTemp = CInt(Year(dtValue))
+        iTemp = Year(dtValue)
         If iTemp >= 2000 AndAlso iTemp <= 2099 Then
             bTemp(GNETTIME_YEAR) = CByte(Val("&H" & CStr(Year(dtValue) - 2000)))
             bTemp(GNETTIME_MONTH) = CByte(Val("&H" & CStr(Month(dtValue))))
@@ -2366,28 +2348,28 @@ Public Class GNetPlus
     Public Function GetRegister(ByVal iAddr As Integer, ByRef Value As Byte) As Boolean
         GetRegister = False
         If Me.GetRegister(iAddr, Nothing, 1, 0) Then
-            GetRegister = m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+            GetRegister = CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
         End If
     End Function
 
     Public Function GetRegister(ByVal iAddr As Integer, ByRef Value As Short) As Boolean
         GetRegister = False
         If Me.GetRegister(iAddr, Nothing, 2, 0) Then
-            GetRegister = m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+            GetRegister = CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
         End If
     End Function
 
     Public Function GetRegister(ByVal iAddr As Integer, ByRef Value As Integer) As Boolean
         GetRegister = False
         If Me.GetRegister(iAddr, Nothing, 4, 0) Then
-            GetRegister = m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+            GetRegister = CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
         End If
     End Function
 
     Public Function GetRegister(ByVal iAddr As Integer, ByRef Value As Long) As Boolean
         GetRegister = False
         If Me.GetRegister(iAddr, Nothing, 8, 0) Then
-            GetRegister = m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+            GetRegister = CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
         End If
     End Function
 
@@ -2404,14 +2386,14 @@ Public Class GNetPlus
         End If
         GetRegister = False
         If Me.GetRegister(iAddr, Nothing, iLen, 0) Then
-            GetRegister = m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+            GetRegister = CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
         End If
     End Function
 
     Public Function GetRegister(ByVal iAddr As Integer, ByRef Value As String, ByVal iLength As Integer) As Boolean
         GetRegister = False
         If Me.GetRegister(iAddr, Nothing, iLength, 0) Then
-            GetRegister = m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+            GetRegister = CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
         End If
     End Function
 
@@ -2425,7 +2407,7 @@ Public Class GNetPlus
         Dim bAddr(2) As Byte
         Dim iPackageLen As Integer
         Dim iPackageStart As Integer
-        Dim iBufferTotalSize As Integer
+        Dim iPackageAddr As Integer
         Dim bRet As Boolean = False
 
         If iRegLen = -1 And Not (Value Is Nothing) Then
@@ -2443,16 +2425,16 @@ Public Class GNetPlus
                 If iPackageLen > m_iGNetPlusBufferSize Then
                     iPackageLen = m_iGNetPlusBufferSize
                 End If
-                iBufferTotalSize = iAddr + iPackageStart
+                iPackageAddr = iAddr + iPackageStart
                 ' Request data is address high, address low, then length.
-                bAddr(0) = CByte(iBufferTotalSize >> 8 And &HFF)
-                bAddr(1) = CByte(iBufferTotalSize And &HFF)
+                bAddr(0) = CByte(iPackageAddr >> 8 And &HFF)
+                bAddr(1) = CByte(iPackageAddr And &HFF)
                 bAddr(2) = CByte(iPackageLen And &HFF)
 
                 If Me.Query(9, bAddr) Then
                     ' A chunk shorter than asked for ends the read, with IDS_GNET_ERR_LOSTBYTE if
                     ' no other error is set.
-                    If Not (m_bCheckLostByte(m_tGNetPlus.oPackage.GNetCopyTo(Temp.Buffer, iPackageStart, iPackageLen))) Then
+                    If Not (CheckLostByte(m_tGNetPlus.oPackage.GNetCopyTo(Temp.Buffer, iPackageStart, iPackageLen))) Then
                         bRet = False
                         Exit For
                     End If
@@ -2507,7 +2489,7 @@ Public Class GNetPlus
         Dim bAddr(1) As Byte
         Dim iPackageLen As Integer
         Dim iPackageStart As Integer
-        Dim iBufferTotalSize As Integer
+        Dim iPackageAddr As Integer
         Dim iBufferPos As Integer
         Dim bRet As Boolean = False
 
@@ -2525,7 +2507,7 @@ Public Class GNetPlus
                 If iPackageLen > m_iGNetPlusBufferSize - 2 Then
                     iPackageLen = m_iGNetPlusBufferSize - 2
                 End If
-                iBufferTotalSize = iAddr + iPackageStart
+                iPackageAddr = iAddr + iPackageStart
 
                 If (Temp.GetSize = 0) Then
                     bRet = False
@@ -2537,8 +2519,8 @@ Public Class GNetPlus
                 ' The address is written over the two bytes just before this chunk, so the frame
                 ' is sent straight from Temp without copying. For later chunks those are the last
                 ' two bytes of the chunk already sent.
-                Temp.Buffer(iBufferPos) = CByte(iBufferTotalSize >> 8 And &HFF)
-                Temp.Buffer(iBufferPos + 1) = CByte(iBufferTotalSize And &HFF)
+                Temp.Buffer(iBufferPos) = CByte(iPackageAddr >> 8 And &HFF)
+                Temp.Buffer(iBufferPos + 1) = CByte(iPackageAddr And &HFF)
 
                 bRet = Me.Query(10, Temp.Buffer, iPackageLen + 2, iBufferPos)
                 If bRet = False Then
@@ -2559,7 +2541,7 @@ Public Class GNetPlus
         GetRecordCount = -1
         ' The count is sent high byte first; -1 means failure.
         If Query(11) Then
-            m_bCheckLostByte(m_tGNetPlus.oPackage.GNetRevCopyTo(GetRecordCount))
+            CheckLostByte(m_tGNetPlus.oPackage.GNetRevCopyTo(GetRecordCount))
         End If
     End Function
 
@@ -2614,8 +2596,6 @@ Public Class GNetPlus
     End Function
 
     Public Function AddRecord(ByRef Value() As Byte, Optional ByVal iLength As Integer = -1, Optional ByVal iStart As Integer = 0) As Boolean
-        Dim Temp As New GNetBuffer
-
         AddRecord = False
         If iLength = -1 And Not (Value Is Nothing) Then
             iLength = Value.Length
@@ -2669,8 +2649,6 @@ Public Class GNetPlus
         ' text without STX, checksum or CR. Returns Nothing on timeout, cancel or a failed
         ' checksum; GNetErrorCode gives the reason.
         Dim bTemp() As Byte
-        Dim szTemp As String
-        Dim bTempChkSum As Byte
         Dim bGNetChkSum As Byte
         Dim iRetryCount As Integer
         Dim bRet As Boolean = False
