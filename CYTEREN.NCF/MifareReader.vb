@@ -323,7 +323,6 @@ Public Class MifareReader
                 Array.Copy(bBuffer, iStart, bValue, 1, i)
             End If
         End If
-        bValue(0) = bBlock
         bret = Query(&H25, bValue)
         If Not bret Then
             m_bAuthenticate = False
@@ -432,7 +431,6 @@ Public Class MifareReader
 
         len_ka = 0
         len_kb = 0
-        ReDim bValue(15)
         bret = False
         If Not (szKeyA Is Nothing) Then
             szKeyA = Replace(szKeyA, " ", "") & ""  'Remove all spaces
@@ -482,7 +480,6 @@ Public Class MifareReader
 
         len_ka = 0
         len_kb = 0
-        ReDim bValue(16)
         bret = False
         If Not (szKeyA Is Nothing) Then
             szKeyA = Replace(szKeyA, " ", "") & ""  'Remove all spaces
