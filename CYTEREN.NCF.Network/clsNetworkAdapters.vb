@@ -61,8 +61,6 @@ Public Class clsNetworkAdapters
         ByVal iDeviceFlags As Integer, _
         ByRef iState As iPowerState) As Integer
 
-    Private m_pBuffer As IntPtr = IntPtr.Zero
-
     ''' <summary>
     ''' Returns the first adapter of a linked list whose nodes all live in one unmanaged buffer, or
     ''' Nothing when the size query does not report ERROR_BUFFER_OVERFLOW (111).
@@ -93,14 +91,14 @@ Public Class clsNetworkAdapters
     ''' are left out. Returns Nothing rather than an empty array when none qualify.
     ''' </summary>
     Public Shared Function GetAdaptersState() As clsAdapterState()
-        Dim Pnames As New Collection
+        Dim colStates As New Collection
         Dim i As Integer
-        Dim oPoverOff As iPowerState
-        Dim pState As clsAdapterState()
+        Dim oState As iPowerState
+        Dim oAdaptersState As clsAdapterState()
         Dim colAdapters As IP_ADAPTER_INFO
         Dim oNextAdapter As IP_ADAPTER_INFO
 
-        pState = Nothing
+        oAdaptersState = Nothing
 
         colAdapters = GetAdaptersInfo()
 
@@ -108,8 +106,8 @@ Public Class clsNetworkAdapters
         Do While Not oNextAdapter Is Nothing
             With oNextAdapter
 
-                If .GetPowerState(oPoverOff) Then
-                    Pnames.Add(New clsAdapterState(.szAdapterName, .szAdapterFullName, oPoverOff))
+                If .GetPowerState(oState) Then
+                    colStates.Add(New clsAdapterState(.szAdapterName, .szAdapterFullName, oState))
                 End If
 
             End With
@@ -117,15 +115,15 @@ Public Class clsNetworkAdapters
         Loop
         If Not colAdapters Is Nothing Then colAdapters.FreeBuffer()
 
-        If Pnames.Count > 0 Then
-            ReDim pState(Pnames.Count - 1)
+        If colStates.Count > 0 Then
+            ReDim oAdaptersState(colStates.Count - 1)
             ' Collection is 1-based and the array 0-based.
-            For i = 1 To Pnames.Count
-                pState(i - 1) = Pnames(i)
+            For i = 1 To colStates.Count
+                oAdaptersState(i - 1) = colStates(i)
             Next
         End If
 
-        Return pState
+        Return oAdaptersState
 
     End Function
 
@@ -262,10 +260,10 @@ Public Class clsNetworkAdapters
         ''' text ends at the first zero byte and is decoded as ASCII. A zero pointer gives Nothing.
         ''' </summary>
         Private Function PtrToString(ByRef pData As IntPtr, ByVal iMaxLength As Integer) As String
-            Dim bRet As String = Nothing
+            Dim szRet As String = Nothing
             Dim bBuff() As Byte
             Dim i As Integer
-            Dim iMaxLTmp As Integer
+            Dim iTextLen As Integer
 
             If Not IntPtr.Zero.Equals(pData) Then
 
@@ -274,14 +272,14 @@ Public Class clsNetworkAdapters
 
                 For i = 0 To iMaxLength - 1
                     If bBuff(i) = 0 Then
-                        iMaxLTmp = i
+                        iTextLen = i
                         Exit For
                     End If
                 Next
-                bRet = System.Text.Encoding.ASCII.GetString(bBuff, 0, iMaxLTmp)
+                szRet = System.Text.Encoding.ASCII.GetString(bBuff, 0, iTextLen)
 
             End If
-            Return bRet
+            Return szRet
 
         End Function
 
@@ -398,10 +396,10 @@ Public Class clsNetworkAdapters
         End Property
 
         Private Function PtrToString(ByRef pData As IntPtr, ByVal iMaxLength As Integer) As String
-            Dim bRet As String = Nothing
+            Dim szRet As String = Nothing
             Dim bBuff() As Byte
             Dim i As Integer
-            Dim iMaxLTmp As Integer
+            Dim iTextLen As Integer
 
             If Not IntPtr.Zero.Equals(pData) Then
 
@@ -410,14 +408,14 @@ Public Class clsNetworkAdapters
 
                 For i = 0 To iMaxLength - 1
                     If bBuff(i) = 0 Then
-                        iMaxLTmp = i
+                        iTextLen = i
                         Exit For
                     End If
                 Next
-                bRet = System.Text.Encoding.ASCII.GetString(bBuff, 0, iMaxLTmp)
+                szRet = System.Text.Encoding.ASCII.GetString(bBuff, 0, iTextLen)
 
             End If
-            Return bRet
+            Return szRet
 
         End Function
 
@@ -473,14 +471,14 @@ Public Class clsNetworkAdapters
         ''' </summary>
         Public ReadOnly Property szAdapterName() As String
             Get
-                Dim pBuff As String
+                Dim szName As String
                 Dim iPos As Integer
 
-                pBuff = PtrToString(m_pBuffer, 8, MAX_ADAPTER_NAME_LENGTH)
-                iPos = InStrRev(pBuff, "\")
-                If iPos > 0 Then pBuff = Mid(pBuff, iPos + 1)
+                szName = PtrToString(m_pBuffer, 8, MAX_ADAPTER_NAME_LENGTH)
+                iPos = InStrRev(szName, "\")
+                If iPos > 0 Then szName = Mid(szName, iPos + 1)
 
-                Return pBuff
+                Return szName
             End Get
         End Property
 
