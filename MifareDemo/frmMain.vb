@@ -166,18 +166,18 @@ Public Class frmMain
 
         Dim szClass As String
         Dim szFormat As String
-        Dim iNoLen As Integer
+        Dim iPortNo As Integer
         Dim bFound As Boolean = False
         With cboPorts.Items
             .Clear()
             iDefaultPos = -1
             For iPort = 0 To 255
-                iNoLen = m_oReader.EnumCommPortNum(iPort)
+                iPortNo = m_oReader.EnumCommPortNum(iPort)
                 ' Enumeration stops at the first index that returns no port number.
-                If iNoLen <= 0 Then Exit For
-                szClass = m_oReader.CommPortClass(iNoLen)
+                If iPortNo <= 0 Then Exit For
+                szClass = m_oReader.CommPortClass(iPortNo)
                 ' Display the status of array.
-                Select Case iNoLen
+                Select Case iPortNo
                     ' These formats keep every entry six characters long whatever the number of
                     ' digits, for example 5 -> "COM5  " and 100 -> "COM100". AutoScan relies on
                     ' this to read the number back.
@@ -191,15 +191,15 @@ Public Class frmMain
                 ' Choosing the default entry: the requested port is chosen, but a PCMCIA entry
                 ' listed later replaces that choice. Otherwise the first port that is not built in
                 ' is chosen.
-                If (iNoLen = iDefaultPort And iDefaultPort <> -1) Then
-                    iDefaultPos = .Add(Format(iNoLen, szFormat) & " - " & szClass)
+                If (iPortNo = iDefaultPort And iDefaultPort <> -1) Then
+                    iDefaultPos = .Add(Format(iPortNo, szFormat) & " - " & szClass)
                 Else
                     If szClass = "PCMCIA" Then
-                        iDefaultPos = .Add(Format(iNoLen, szFormat) & " - " & szClass)
+                        iDefaultPos = .Add(Format(iPortNo, szFormat) & " - " & szClass)
                     ElseIf szClass <> "BuiltIn" And iDefaultPos = -1 Then
-                        iDefaultPos = .Add(Format(iNoLen, szFormat) & " - " & szClass)
+                        iDefaultPos = .Add(Format(iPortNo, szFormat) & " - " & szClass)
                     Else
-                        .Add(Format(iNoLen, szFormat) & " - " & szClass)
+                        .Add(Format(iPortNo, szFormat) & " - " & szClass)
                     End If
                 End If
             Next
@@ -443,8 +443,8 @@ Public Class frmMain
         End If
     End Sub
 
-    Private Sub m_oReader_OnGNetPlus(ByVal iEevnt As Integer) Handles m_oReader.OnGNetPlus
-        ShowMsg("OnGNetPlus - " & Hex(iEevnt))
+    Private Sub m_oReader_OnGNetPlus(ByVal iEvent As Integer) Handles m_oReader.OnGNetPlus
+        ShowMsg("OnGNetPlus - " & Hex(iEvent))
     End Sub
 
 
@@ -457,7 +457,7 @@ Public Class frmMain
     Private Sub m_oReader_OnPort(ByVal iAction As CYTEREN.NCF.GNetPlus.CommPortEventConstants, ByVal CommPort As Short) Handles m_oReader.OnPort
 
         Select Case iAction
-            Case 1 'CYTEREN.NCF.GNetPlus.CommPortEventConstants.ngrPlugin
+            Case CYTEREN.NCF.GNetPlus.CommPortEventConstants.comEvPlugin
                 ShowMsg("COM" & CommPort & " is Plugin")
                 ' The plug-in check runs later, from TimerPlugin, and only when no port is already
                 ' open.
@@ -467,13 +467,13 @@ Public Class frmMain
                 End If
             ' Removal with the port still open only refreshes the list. Removal that closed the
             ' port also disables the card pages below.
-            Case 0 'CYTEREN.NCF.GNetPlus.CommPortEventConstants.ngrRemove
+            Case CYTEREN.NCF.GNetPlus.CommPortEventConstants.comEvRemove
                 TabControl1.SelectedIndex = 0
                 m_szFoundMAC = ""
                 labCaption.Text = ""
                 ReListPorts()
                 ShowMsg("COM" & CommPort & " is Remove")
-            Case 2 'CYTEREN.NCF.GNetPlus.CommPortEventConstants.ngrRemoveClosed
+            Case CYTEREN.NCF.GNetPlus.CommPortEventConstants.comEvRemoveClosed
                 TabControl1.SelectedIndex = 0
                 m_szFoundMAC = ""
                 labCaption.Text = ""
@@ -840,19 +840,19 @@ Public Class frmMain
                 Select Case m_oReader.mfCurrentClass
                     ' Class 1K has 16 sectors of 4 blocks, 16×4 = 64 blocks. Its 16-byte blocks
                     ' are 32 hex characters.
-                    Case &H400 ' Std. 1K
+                    Case MifareReader.nCardTypeConstants.MIFARE_1K ' Std. 1K
                         For iIndex = 0 To 15
                             cboSector.Items.Add("Sector " & iIndex)
                         Next
                         txtHex.MaxLength = 32
-                    Case &H200 ' Std. 4k
+                    Case MifareReader.nCardTypeConstants.MIFARE_4K ' Std. 4k
                         For iIndex = 0 To 39
                             cboSector.Items.Add("Sector " & iIndex)
                         Next
                         txtHex.MaxLength = 32
                     ' Ultralight has no sectors: 16 pages of 4 bytes, which is 8 hex characters,
                     ' and no authentication. Value operations are refused for it further down.
-                    Case &H4400 ' Ultra Light
+                    Case MifareReader.nCardTypeConstants.MIFARE_UltraLight ' Ultra Light
                         'setup label3 with
                         'mifare ultra light
                         cboSector.Enabled = False
@@ -909,13 +909,13 @@ Public Class frmMain
     Private Sub Button12_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button12.Click
         Dim iPICC As Integer
         iPICC = m_oReader.mfSelectCard(m_iCardSN)
-        If m_oReader.GNetErrorCode = 0 Then
+        If m_oReader.GNetErrorCode = GNetPlus.GNetErrorConstants.IDS_MF_ERR_OK Then
 
 
             ' Ultralight needs a second anti-collision level. Its part is placed in front of the
             ' first 8 digits, so Label2 holds 16 hex digits, and the Blocks page opens without
             ' authentication.
-            If m_oReader.mfCurrentClass = &H4400 Then
+            If m_oReader.mfCurrentClass = MifareReader.nCardTypeConstants.MIFARE_UltraLight Then
                 ' For ultra light page address
                 m_iCardSNEx = m_oReader.mfAnticollision2
                 Label2.Text = Microsoft.VisualBasic.Right("00000000" & Hex(m_iCardSNEx), 8) & Microsoft.VisualBasic.Right(Label2.Text, 8)
@@ -1046,7 +1046,7 @@ Public Class frmMain
     Private Sub txtHex_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtHex.TextChanged
         If m_bUpdateBlock = True Then Exit Sub
         Dim iIndex As Int32
-        Dim iIndexI As Int32
+        Dim iByteIndex As Int32
         Dim szBlock As String = txtHex.Text
         Dim iPos As Int32
         Dim iMaxLen As Int32
@@ -1071,21 +1071,21 @@ Public Class frmMain
             End If
             '
             ' Setup Block Buffer for Binary Numbers
-            iIndexI = 0
+            iByteIndex = 0
             Array.Clear(m_bBlock, 0, m_bBlock.Length)   'Clear data
             ' Hex characters are read in pairs, one byte per pair. An odd last character becomes a
             ' byte of its own, and a pair that does not parse becomes 0. For example "ABC" ->
             ' &HAB, &H0C and a count of 2.
             For iIndex = 1 To szBlock.Length Step 2
                 Try
-                    m_bBlock(iIndexI) = CByte("&H" & Mid(szBlock, iIndex, 2))
+                    m_bBlock(iByteIndex) = CByte("&H" & Mid(szBlock, iIndex, 2))
                 Catch ex As Exception
-                    m_bBlock(iIndexI) = 0
+                    m_bBlock(iByteIndex) = 0
                 End Try
-                iIndexI += 1
+                iByteIndex += 1
 
             Next
-            m_iBlockCount = iIndexI
+            m_iBlockCount = iByteIndex
         Else
             Array.Clear(m_bBlock, 0, 16)
             If szBlock.Length > 0 Then
