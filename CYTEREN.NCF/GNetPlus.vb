@@ -902,7 +902,7 @@ Public Class GNetPlus
         Dim szAllowList As String = ""
         Dim szDenyList As String = ""
         Dim szPortList As String = ""
-        Dim szRList() As String
+        Dim szEntries() As String
         Dim szPortClass As String
 
         ReDim m_szPortClass(256)
@@ -917,13 +917,13 @@ Public Class GNetPlus
             szPortList = PortFilter
         End If
 
-        szRList = Split(szPortList, ";")
-        For nPort = 0 To szRList.Length - 1
-            If Left(szRList(nPort), 1) = "!" Then
-                szDenyList &= ";" & szRList(nPort)
+        szEntries = Split(szPortList, ";")
+        For nPort = 0 To szEntries.Length - 1
+            If Left(szEntries(nPort), 1) = "!" Then
+                szDenyList &= ";" & szEntries(nPort)
             Else
-                If szRList(nPort).Length > 0 Then
-                    szAllowList &= ";" & szRList(nPort)
+                If szEntries(nPort).Length > 0 Then
+                    szAllowList &= ";" & szEntries(nPort)
                 End If
             End If
         Next
@@ -1365,7 +1365,6 @@ Public Class GNetPlus
     Private m_tGNet As t_GNetPackage
 
     Private m_bRxBuffer() As Byte
-    Private m_iRxBufferCount As Integer
 
     Private m_iGNetErrorCode As GNetErrorConstants = GNetErrorConstants.IDS_MF_ERR_OK
     ''' <summary>

@@ -10,7 +10,7 @@ Partial Public Class GNetPlus
     Private Class clsWinMsg
         Inherits Microsoft.WindowsCE.Forms.MessageWindow
 
-        Public Const WM_USER As Integer = &H400S
+        Public Const WM_USER As Integer = &H400
         ''' <summary>
         ''' Private message id above WM_USER, so it does not collide with system messages.
         ''' </summary>
@@ -55,7 +55,6 @@ Partial Public Class GNetPlus
 
         Public Event WindowProc(ByRef oMsg As Microsoft.WindowsCE.Forms.Message)
         Protected Overrides Sub WndProc(ByRef oMsg As Microsoft.WindowsCE.Forms.Message)
-            Dim bDirectMsg As Boolean = True
             Dim szDevice As String
             Dim uDevBroadcast As DEV_BROADCAST_PORT
             Dim cCurChar As Char
