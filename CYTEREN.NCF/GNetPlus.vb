@@ -1017,11 +1017,13 @@ Public Class GNetPlus
     Public Function EnumCommPortNum(ByVal Index As Integer, ByVal PortFilter As String) As Short
 
         EnumCommPortNum = 0
-        If (Index = 0) AndAlso (m_bSkipListPorts = False) Then
-            NumOfPorts(PortFilter)
-        End If
         ' Index 0 clears the skip flag, so the next pass starting at 0 rescans.
-        If (Index = 0) Then m_bSkipListPorts = False
+        If (Index = 0) Then
+            If (m_bSkipListPorts = False) Then
+                NumOfPorts(PortFilter)
+            End If
+            m_bSkipListPorts = False
+        End If
 
         If Index < m_iPortsCount Then
             EnumCommPortNum = m_nPorts(Index)
